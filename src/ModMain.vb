@@ -544,7 +544,7 @@ Module ModMain
 
     Private Function IsUnderFolder(ByVal BaseDir As String, ByVal FileName As String) As Boolean
         Try
-            Dim Root As String = System.IO.Path.GetFullPath(BaseDir).TrimEnd("\"c) & "\"
+            Dim Root As String = System.IO.Path.GetFullPath(BaseDir).TrimEnd(System.IO.Path.DirectorySeparatorChar) & System.IO.Path.DirectorySeparatorChar
             Return System.IO.Path.GetFullPath(FileName).StartsWith(Root, StringComparison.OrdinalIgnoreCase)
         Catch ex As Exception
             Return False

@@ -1,0 +1,3 @@
+Public Class frmFTPLogin
+
+End Class

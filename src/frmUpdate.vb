@@ -1,0 +1,3 @@
+Public Class frmUpdate
+
+End Class
