@@ -101,12 +101,17 @@ Public Class StartRun
 
     Public Sub WaitForExit()
         If Not Program.WaitForExit(60000) Then Throw New TimeoutException("Start.exe did not exit")
-        Thread.Sleep(1000)  'the client is started just before Start.exe exits
     End Sub
 
+    ''' <summary>Whether the client wrote its marker within a few seconds of Start.exe's exit.</summary>
     Public ReadOnly Property ClientLaunched As Boolean
         Get
-            Return File.Exists(Path.Combine(AppDir, "launched"))
+            Dim Until As Date = Now.AddSeconds(5)
+            Do Until File.Exists(Path.Combine(AppDir, "launched"))
+                If Now > Until Then Return False
+                Thread.Sleep(200)
+            Loop
+            Return True
         End Get
     End Property
 
