@@ -17,6 +17,7 @@ Public Class StartRun
     Public ReadOnly Root As String = Path.Combine(Path.GetTempPath(), "start-" & Guid.NewGuid().ToString("N"))
     Public ReadOnly AppDir As String = Path.Combine(Root, "app")          'Start.exe's folder
     Public ReadOnly ServerDir As String = Path.Combine(Root, "server")    'the FTP server's root
+    Public ReadOnly ClientMarker As String = Path.Combine(AppDir, "launched")    'written by the client when launched
     Public FtpPort As Integer
     Private FtpServer As Process
     Private Program As Process
@@ -28,7 +29,7 @@ Public Class StartRun
         For Each Name As String In {"Start.exe", "FtpSupport.dll", "FluentFTP.dll"}
             File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, Name), Path.Combine(AppDir, Name))
         Next
-        WriteFile("app/client.sh", "#!/bin/sh" & vbLf & "touch """ & Path.Combine(AppDir, "launched") & """" & vbLf)
+        WriteFile("app/client.sh", "#!/bin/sh" & vbLf & "touch """ & ClientMarker & """" & vbLf)
         Run("/bin/chmod", "+x client.sh").WaitForExit()
         FtpPort = FreePort()
     End Sub
@@ -107,7 +108,7 @@ Public Class StartRun
     Public ReadOnly Property ClientLaunched As Boolean
         Get
             Dim Until As Date = Now.AddSeconds(5)
-            Do Until File.Exists(Path.Combine(AppDir, "launched"))
+            Do Until File.Exists(ClientMarker)
                 If Now > Until Then Return False
                 Thread.Sleep(200)
             Loop

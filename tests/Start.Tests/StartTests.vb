@@ -44,7 +44,7 @@ Public Class StartTests
         Assert.True(Run.ClientLaunched)
         Assert.Null(Run.ReadFile("app/a.txt"))
 
-        File.Delete(Path.Combine(Run.AppDir, "launched"))
+        File.Delete(Run.ClientMarker)
         Run.WriteFile("app/Version.ini", "1.0")
         Run.Start()
         Run.Answer("发现新版本", "key Escape")
@@ -124,7 +124,7 @@ Public Class StartTests
         Run.WaitForExit()
         Assert.True(Run.ClientLaunched)
 
-        File.Delete(Path.Combine(Run.AppDir, "launched"))
+        File.Delete(Run.ClientMarker)
         Run.WriteStartIni(Run.FtpPort, "missing")
         Run.Start()
         Run.Answer("提示", "key Return")
