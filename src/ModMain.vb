@@ -39,7 +39,7 @@ Module ModMain
                     Dim separate As Integer
                     While Not LineStr Is Nothing
                         separate = InStr(LineStr, "=")
-                        Select Case LCase(Left(LineStr, (separate - 1)))
+                        Select Case LCase(Left(LineStr, IIf(separate > 0, separate - 1, 0)))
                             Case "updatemode"
                                 UpdateMode = LCase(Trim(Mid(LineStr, separate + 1)))
                             Case "ftpserver", "server"
@@ -85,8 +85,8 @@ Module ModMain
                 End If
                 Server = arg(1)
                 FtpLoginUser = arg(2)
-                FtpLoginPwd = arg(3)
-                FtpDir = arg(4)
+                FtpLoginPwd = If(arg.Length > 3, arg(3), "")
+                FtpDir = If(arg.Length > 4, arg(4), "")
             End If
 
             '检测本地版本号

@@ -21,7 +21,7 @@ Public Class StartTests
     Public Sub RemoteUpdateDownloadsTheNewFilesAndLaunchesTheClient()
         Run.WritePackage("server/pkg", "2.0")
         Run.ServeFtp()
-        Run.WriteStartIni(Run.FtpPort, "pkg")
+        Run.WriteStartIni(Run.FtpPort, "pkg", vbCrLf)     'ends in a blank line
         Run.WriteFile("app/Version.ini", "1.0")
         Run.Start()
         Run.Answer("发现新版本", "key Return")
@@ -86,6 +86,14 @@ Public Class StartTests
         Assert.Equal("2.0", Run.ReadFile("app/UpdateTemp/Version.ini"))
         Assert.Equal("Version=2.0", Run.ReadFile("app/UpdateTemp/Update.ini"))
         Assert.False(Run.ClientLaunched)
+
+        Directory.Delete(Path.Combine(Run.AppDir, "UpdateTemp"), True)
+        Run.WritePackage("server", "2.0")
+        Run.Start("Server", "127.0.0.1", StartRun.User, StartRun.Password)     'no folder: the server's top
+        Run.Answer("发现新版本", "key Return")
+        Run.Answer("提示", "key Return")
+        Run.WaitForExit()
+        AssertUpdatedFrom("app/UpdateTemp")
     End Sub
 
     <Fact>
