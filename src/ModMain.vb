@@ -208,6 +208,8 @@ Module ModMain
                         End If
                     End Try
                 End Try
+                ftpurl = "ftp://" & Server & IIf((FtpPort = "" OrElse FtpPort = "21"), "", ":" & FtpPort) & "/" & IIf(FtpDir = "", "", FtpDir & "/")
+                Credentials = New NetworkCredential(FtpLoginUser, FtpLoginPwd)
                 If FtpDir <> "" Then
                     Try
                         ftp.SetCurrentDirectory(FtpDir)

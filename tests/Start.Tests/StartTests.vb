@@ -31,6 +31,14 @@ Public Class StartTests
         Assert.StartsWith("FtpServer=127.0.0.1", Run.ReadFile("app/Start.ini"))
         Assert.Equal("2.0", Run.ReadFile("app/Version.ini"))
         Assert.True(Run.ClientLaunched)
+
+        Run.WriteFile("server/bump/Update.ini", "Version=3.0")   'a new version and no file to download
+        Run.WriteStartIni(Run.FtpPort, "bump")
+        Run.Start()
+        Run.Answer("发现新版本", "key Return")
+        Run.Answer("升级成功", "key Return")
+        Run.WaitForExit()
+        Assert.Equal("3.0", Run.ReadFile("app/Version.ini"))
     End Sub
 
     <Fact>
