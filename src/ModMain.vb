@@ -123,9 +123,6 @@ Module ModMain
                         End If
                     End If
                 Catch ex As Exception
-                    Splash.Close()
-                    Splash.Dispose()
-                    Splash = Nothing
                     ftpurl = "ftp://" & Server & IIf((FtpPort = "" OrElse FtpPort = "21"), "", ":" & FtpPort) & "/" & IIf(FtpDir = "", "", FtpDir & "/")
                     Dim ftp2 As FtpWebRequest = WebRequest.Create(ftpurl & "Update.ini")
                     ftp2.Method = "RETR"
@@ -138,6 +135,9 @@ Module ModMain
                         Splash.Refresh()
                         ftpres = ftp2.GetResponse
                     Catch ex2 As Exception
+                        Splash.Close()
+                        Splash.Dispose()
+                        Splash = Nothing
                         If arg.Length > 0 AndAlso arg(0) = "Server" Then
                             MsgBox("无法连接远程升级服务器，请正确配置远程升级服务器或者从开发商网站下载最新补丁，谢谢！", MsgBoxStyle.Information, "提示")
                             Exit Sub
@@ -210,7 +210,7 @@ Module ModMain
                 End Try
                 ftpurl = "ftp://" & Server & IIf((FtpPort = "" OrElse FtpPort = "21"), "", ":" & FtpPort) & "/" & IIf(FtpDir = "", "", FtpDir & "/")
                 Credentials = New NetworkCredential(FtpLoginUser, FtpLoginPwd)
-                If FtpDir <> "" Then
+                If FtpDir <> "" AndAlso Not ftp Is Nothing Then    '经FtpWebRequest时Update.ini已从FtpDir读出
                     Try
                         ftp.SetCurrentDirectory(FtpDir)
                     Catch ex As Exception
@@ -296,7 +296,7 @@ Module ModMain
                             End If
                         Next
                     Catch ex As Exception
-                        ftp.Close()
+                        If Not ftp Is Nothing Then ftp.Close()
                         MsgBox("读取服务器配置文件时出错，信息：" & ex.Message, MsgBoxStyle.Exclamation, "升级失败")
                         Exit Sub
                     End Try
@@ -312,7 +312,7 @@ Module ModMain
                         IsUpdate.lblServerVersion.Text = "最新版本：" & ServerVersion
                         IsUpdate.lblClientVersion.Text = "本地版本：" & LocalVersion
                         If IsUpdate.ShowDialog = Windows.Forms.DialogResult.Cancel Then
-                            ftp.Close()
+                            If Not ftp Is Nothing Then ftp.Close()
                             Exit Sub
                         Else
                             IsUpdate.Dispose()
@@ -397,7 +397,7 @@ Module ModMain
                                     Next
                                     updateform.Dispose()
                                 End If
-                                ftp.Close()
+                                If Not ftp Is Nothing Then ftp.Close()
                                 Dim VersionIni As StreamWriter = New StreamWriter(AppPath & "\Version.ini", False, System.Text.Encoding.Default)    '保存更新后的版本号到Version.ini
                                 VersionIni.WriteLine(ServerVersion)
                                 VersionIni.Close()
@@ -414,7 +414,7 @@ Module ModMain
                                 End If
 
                             Catch ex As Exception
-                                ftp.Close()
+                                If Not ftp Is Nothing Then ftp.Close()
                                 updateform.Dispose()
                                 MsgBox("应用程序升级失败！请查看您是否正在使用本应用程序，若是，则请将其关闭后重试！错误信息：" & ex.Message, MsgBoxStyle.Exclamation, "升级失败")
                                 If Not UpdateFailureStart Then
@@ -427,7 +427,7 @@ Module ModMain
 
                         End If
                     Else '无需更新
-                        ftp.Close()
+                        If Not ftp Is Nothing Then ftp.Close()
                         ftp = Nothing
                         If arg.Length > 0 AndAlso arg(0) = "Server" Then
                             MsgBox("当前应用程序已经是最新版本！", MsgBoxStyle.Information, "提示")
@@ -578,7 +578,8 @@ Module ModMain
                 End If
             Next
         Catch ex As Exception
-
+            If Path <> "" Then Throw
+            ServerUpdateFiles = Nothing     '改由FtpWebRequest获取
         End Try
     End Sub
 
@@ -613,12 +614,12 @@ Module ModMain
         While l IsNot Nothing
             Dim flname As String
             If l.Substring(0, 1).ToLower = "d" Then
-                flname = l.Substring(54).Trim
+                flname = System.Text.RegularExpressions.Regex.Replace(l, "^(\S+\s+){8}", "").Trim   '跳过权限、链接数、所有者、组、大小和日期
                 If flname <> "." AndAlso flname <> ".." Then
                     GetServerUpdateFiles2(Path & IIf(Path = "", "", "/") & flname)   '文件夹
                 End If
             Else                       '文件
-                flname = l.Substring(54).Trim
+                flname = System.Text.RegularExpressions.Regex.Replace(l, "^(\S+\s+){8}", "").Trim   '跳过权限、链接数、所有者、组、大小和日期
                 If LCase(flname) <> "start.exe" And LCase(flname) <> "ftpsupport.dll" And LCase(flname) <> "version.ini" And LCase(flname) <> "update.ini" And LCase(flname) <> "start.ini" And LCase(flname) <> "loginfo.ini" And LCase(flname) <> "user.ini" And LCase(flname) <> "easyconfig.inf" Then
                     If ServerUpdateFiles Is Nothing Then
                         ReDim Preserve ServerUpdateFiles(0)
@@ -627,7 +628,7 @@ Module ModMain
                     End If
                     With ServerUpdateFiles(ServerUpdateFiles.Length - 1)
                         .FileName = flname
-                        .Path = Path
+                        .Path = IIf(Path = "", "", "/" & Path)
 
                         Dim ftp2 As FtpWebRequest = WebRequest.Create(ftpurl & IIf(Path = "", "", Path & "/") & flname)
                         ftp2.Credentials = Credentials

@@ -61,8 +61,9 @@ Public Class StartRun
         WriteFile(Folder & "/User.ini", "server's own")
     End Sub
 
-    Public Sub ServeFtp()
-        FtpServer = Run("/usr/bin/python3", String.Format("-m pyftpdlib -i 127.0.0.1 -p {0} -d ""{1}"" -u {2} -P {3}", FtpPort, ServerDir, User, Password))
+    Public Sub ServeFtp(Optional ByVal Anonymous As Boolean = False)
+        FtpServer = Run("/usr/bin/python3", String.Format("-m pyftpdlib -i 127.0.0.1 -p {0} -d ""{1}""", FtpPort, ServerDir) &
+                        If(Anonymous, "", String.Format(" -u {0} -P {1}", User, Password)))
         Dim Until As Date = Now.AddSeconds(20)
         Do
             Try

@@ -42,6 +42,25 @@ Public Class StartTests
     End Sub
 
     <Fact>
+    Public Sub AnonymousServerIsUpdatedThroughFtpWebRequest()
+        Run.WritePackage("server/pkg", "2.0")
+        Using Big As New FileStream(Path.Combine(Run.ServerDir, "pkg", "big.bin"), FileMode.Create)
+            Big.SetLength(100000000)    'its size widens the listing's columns
+        End Using
+        Run.ServeFtp(Anonymous:=True)
+        Run.WriteFile("app/Start.ini", "FtpServer=127.0.0.1" & vbCrLf & "FtpPort=" & Run.FtpPort & vbCrLf & "FtpDir=pkg" & vbCrLf &
+                      "FtpLoginUser=" & vbCrLf & "StartFileName=" & Path.Combine(Run.AppDir, "client.sh") & vbCrLf)
+        Run.Start()
+        Run.Answer("发现新版本", "key Return")
+        Run.Answer("升级成功", "key Return")
+        Run.WaitForExit()
+        AssertUpdatedFrom("app")
+        Assert.Equal(100000000, New FileInfo(Path.Combine(Run.AppDir, "big.bin")).Length)
+        Assert.Equal("2.0", Run.ReadFile("app/Version.ini"))
+        Assert.True(Run.ClientLaunched)
+    End Sub
+
+    <Fact>
     Public Sub UpToDateLaunchesAtOnceAndCancelLeavesAllAsItWas()
         Run.WritePackage("server/pkg", "2.0")
         Run.ServeFtp()
