@@ -239,12 +239,10 @@ Module ModMain
                 ElseIf ftp.FileExist("Update.ini") Then
                     File = ftp.OpenFile("Update.ini", GenericRights.GenericRead, FtpTransferType.AsciiTransfer)
                 Else
-                    ftpurl = "ftp://" & Server & IIf((FtpPort = "" OrElse FtpPort = "21"), "", ":" & FtpPort) & "/" & IIf(FtpDir = "", "", FtpDir & "/")
                     Dim ftp2 As FtpWebRequest = WebRequest.Create(ftpurl & "Update.ini")
                     ftp2.Method = "RETR"
                     ftp2.UseBinary = True
                     ftp2.KeepAlive = False
-                    Credentials = New NetworkCredential(FtpLoginUser, FtpLoginPwd)
                     ftp2.Credentials = Credentials
                     Try
                         ftpres = ftp2.GetResponse
