@@ -18,11 +18,11 @@ Module ModMain
         Dim ServerVersion As String, FtpDir As String, FtpPort As String, FtpFailureStart As Boolean, FtpLoginPwd As String, FtpLoginUser As String, StartFileName As String, Server As String, UpdateMode As String, LocalVersion As String, UpdateFailureStart As Boolean
         If arg.Length = 1 AndAlso arg(0) = "Delete" Then    '删除版本文件Version.ini
             Dim sVersionFileName As String = Application.StartupPath & "\Version.ini"
-            Dim oUpdateConfig As FileInfo = New FileInfo(sVersionFileName)
-            If oUpdateConfig.Exists Then
-                oUpdateConfig.Delete()
+            Dim oVersionConfig As FileInfo = New FileInfo(sVersionFileName)
+            If oVersionConfig.Exists Then
+                oVersionConfig.Delete()
             End If
-            oUpdateConfig = Nothing
+            oVersionConfig = Nothing
         Else
             Dim AppPath As String
             '将Start.exe拷入UpdateTemp的Start.update、将FtpSupport.dll拷入UpdateTemp的FtpSupport.update，并由升级程序进行版本比较，只有新版本发布的情况下才进行更新
