@@ -368,7 +368,6 @@ Module ModMain
                                                     ftpres = ftpreq.GetResponse
                                                     Dim streamres As Stream = ftpres.GetResponseStream
                                                     Dim stread As FileStream = New FileStream(InfoFileName, FileMode.Create)
-                                                    Dim filesize As Int64 = ftpres.ContentLength
                                                     Dim buffersize As Integer = 2048
                                                     Dim buffer(buffersize) As Byte
                                                     Dim receivesize As Integer = streamres.Read(buffer, 0, buffersize)
